@@ -180,7 +180,7 @@ Module ModMain
                             strPrevCallActive_App_Initial_Detection_DT = modRegistry.GetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\MSDIM\SETTINGS", "CallActive_App_Initial_Detection_DT")
                         End If
                         'Check for 4 hrs difference to an existing previously stored initial detection, if conditions are met, force reinitiation of the PowerRequest and CallActive detection scenario,  to make up for any updates that would be missed where app continuously reports PowerRequest and is running in the background but is inactive
-                        If IsDate(strPrevCallActive_App_Initial_Detection_DT) = True AndAlso strPrevCallActive_App_Initial_Detection_DT <> "" AndAlso DateDiff(DateInterval.Minute, strPrevCallActive_App_Initial_Detection_DT, Now()) >= 240 Then
+                        If IsDate(strPrevCallActive_App_Initial_Detection_DT) = True AndAlso strPrevCallActive_App_Initial_Detection_DT <> "" AndAlso DateDiff(DateInterval.Minute, CDate(strPrevCallActive_App_Initial_Detection_DT), Now()) >= 240 Then
                             'force reset of the RT active reg detection on HKLM reg check portion of the detection logic as well as the PowerRequest detection logic
                             modRegistry.SetRegistryKeyDataValue("HKEY_LOCAL_MACHINE", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStop", strLastUsedTimeStart, "REG_QWORD")
                             ' Values are re-read after LastUsedTimeStop was set to the start
@@ -288,7 +288,7 @@ Module ModMain
                                 strPrevCallActive_App_Initial_Detection_DT = modRegistry.GetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\MSDIM\SETTINGS", "CallActive_App_Initial_Detection_DT")
                             End If
                             'Check for 4 hrs difference to an existing previously stored initial detection, if conditions are met, force reinitiation of the PowerRequest and CallActive detection scenario to make up for any updates that would be missed where app continuously reports PowerRequest and is running in the background but is inactive
-                            If IsDate(strPrevCallActive_App_Initial_Detection_DT) = True AndAlso strPrevCallActive_App_Initial_Detection_DT <> "" AndAlso DateDiff(DateInterval.Minute, strPrevCallActive_App_Initial_Detection_DT, Now()) >= 240 Then
+                            If IsDate(strPrevCallActive_App_Initial_Detection_DT) = True AndAlso strPrevCallActive_App_Initial_Detection_DT <> "" AndAlso DateDiff(DateInterval.Minute, CDate(strPrevCallActive_App_Initial_Detection_DT), Now()) >= 240 Then
                                 'prevent accidental HKLM reg check detection, add the old timestop value to current HKLM reg to properly confirm again no active RT app present under HKLM after forcing redetection of powerrequest and CallActive detection
                                 If blnUse_Specific_UserSID = True Then
                                     ' The start value is written as the stop value under the
