@@ -82,6 +82,9 @@ Module ModMain
     ''' hives.
     ''' </summary>
     Sub CheckForActiveCall()
+        ' The summary values go to the same per-user settings as the details: HKEY_USERS\<SID> in SID mode.
+        Dim strSettingsHive As String = IIf(blnUse_Specific_UserSID, "HKEY_USERS", "HKEY_CURRENT_USER")
+        Dim strSettingsKey As String = IIf(blnUse_Specific_UserSID, strUserSID & "\", "") & "SOFTWARE\MSDIM\SETTINGS"
         Try
             Dim blnFoundActiveAppUnderNonPackaged As Boolean = False
             Dim blnFoundActiveAppUnderNonPackaged_CU As Boolean = False
@@ -333,21 +336,19 @@ Module ModMain
             End If
             ' CallActive is 1 when either hive produced a match.
             If blnFoundActiveAppUnderNonPackaged = True Or blnFoundActiveAppUnderNonPackaged_CU = True Then
-                ' This summary value is always written under HKEY_CURRENT_USER, including in SID
-                ' mode.
-                modRegistry.SetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\MSDIM\SETTINGS", "CallActive", "1", "REG_SZ")
+                modRegistry.SetRegistryKeyDataValue(strSettingsHive, strSettingsKey, "CallActive", "1", "REG_SZ")
             Else
                 ' With no match, the stored app, its path and its initial detection time are
                 ' cleared, so the next detection of any app starts a fresh four-hour window.
-                modRegistry.SetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\MSDIM\SETTINGS", "CallActive", "0", "REG_SZ")
-                modRegistry.SetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\MSDIM\SETTINGS", "CallActive_App", "", "REG_SZ")
-                modRegistry.SetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\MSDIM\SETTINGS", "CallActive_App_Registry_Path", "", "REG_SZ")
-                modRegistry.SetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\MSDIM\SETTINGS", "CallActive_App_Initial_Detection_DT", "", "REG_SZ")
+                modRegistry.SetRegistryKeyDataValue(strSettingsHive, strSettingsKey, "CallActive", "0", "REG_SZ")
+                modRegistry.SetRegistryKeyDataValue(strSettingsHive, strSettingsKey, "CallActive_App", "", "REG_SZ")
+                modRegistry.SetRegistryKeyDataValue(strSettingsHive, strSettingsKey, "CallActive_App_Registry_Path", "", "REG_SZ")
+                modRegistry.SetRegistryKeyDataValue(strSettingsHive, strSettingsKey, "CallActive_App_Initial_Detection_DT", "", "REG_SZ")
             End If
         Catch ex As Exception
             ' Any failure in the detection flow reports CallActive as 0. The per-hive values may
             ' by then be partly reset or partly written.
-            modRegistry.SetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\MSDIM\SETTINGS", "CallActive", "0", "REG_SZ")
+            modRegistry.SetRegistryKeyDataValue(strSettingsHive, strSettingsKey, "CallActive", "0", "REG_SZ")
             WriteToEventLog(ex.Message & vbNewLine & ex.StackTrace, My.Application.Info.AssemblyName, EventLogEntryType.Error, "Application")
         End Try
     End Sub
