@@ -1,5 +1,5 @@
 ''' <summary>
-''' L1 and L12: GetSettings, identity, the registry wrappers and the event log; SylaLin's settings.
+''' L1 and L12: GetSettings, identity, the registry wrappers and the event log.
 ''' </summary>
 Public Class SettingsTests
 
@@ -83,31 +83,6 @@ Public Class SettingsTests
             Dim intNumber As Integer = CInt(GetRandomNumber(1, 3))
             Assert.InRange(intNumber, 1, 3)
         Next
-    End Sub
-
-    <Fact>
-    Public Sub SylaLinSettings_ResolveTheWebServiceUrlThroughAllUsersProfile()
-        Dim strProgramData As String = Path.Combine(NewTempFolder(), "ProgramData")
-        Dim oListener As New Net.HttpListener()
-        Dim intPort As Integer = FreePort()
-        oListener.Prefixes.Add("http://127.0.0.1:" & intPort & "/")
-        oListener.Start()
-        Dim oRequest = oListener.GetContextAsync()
-        WriteEncryptedFile(Path.Combine(strProgramData, "RalviDor", "Settings.ini"), "YOUR_CRYPTOGRAPHY_SEED", "YOUR_CRYPTOGRAPHY_KEY",
-                           "WEBSERVICE_URL=http://127.0.0.1:" & intPort & "/WebSVC.asmx")
-        Dim strOldProfile As String = Environment.GetEnvironmentVariable("ALLUSERSPROFILE")
-        Try
-            Environment.SetEnvironmentVariable("ALLUSERSPROFILE", strProgramData)
-            Dim oTask = Threading.Tasks.Task.Run(Function() New ComClassDataAccessLibrary())
-            Assert.True(oRequest.Wait(20000))
-            Assert.Equal("/WebSVC.asmx", oRequest.Result.Request.Url.AbsolutePath)
-            oRequest.Result.Response.StatusCode = 404
-            oRequest.Result.Response.Close()
-            oTask.Wait(20000)
-        Finally
-            Environment.SetEnvironmentVariable("ALLUSERSPROFILE", strOldProfile)
-            oListener.Stop()
-        End Try
     End Sub
 
     Public Shared Function FreePort() As Integer

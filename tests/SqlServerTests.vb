@@ -2,12 +2,12 @@
 ''' L2 to L5, L10 and L11 in SQLSERVER mode, through the library as a program calls it, against
 ''' the SQL Server stand-in.
 ''' </summary>
-<Collection("SQL Server stand-in")>
+<Collection("Stand-ins")>
 Public Class SqlServerTests
 
-    Private ReadOnly oServer As SqlServerFixture
+    Private ReadOnly oServer As StandInsFixture
 
-    Public Sub New(ByVal oFixture As SqlServerFixture)
+    Public Sub New(ByVal oFixture As StandInsFixture)
         oServer = oFixture
         oServer.LoadSqlServerSettings()
         sSQLMessages = ""

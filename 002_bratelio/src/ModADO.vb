@@ -545,9 +545,10 @@ Public Module ModADO
 
         If strDatabaseType = "WEBSERVICE" Then
             If oWebSVCDataAccess.IsOperational Then
-                oWebSVCDataAccess.GetData(oCryptography.EncryptData(IIf(oConnectToLive Or blnConnectToLive, "LIVE", "STAGING")), _
+                dsDataset.Merge(oWebSVCDataAccess.GetData(oCryptography.EncryptData(IIf(oConnectToLive Or blnConnectToLive, "LIVE", "STAGING")), _
                                           oCryptography.EncryptData(QueryString), _
-                                          oCryptography.EncryptData(BindingData))
+                                          oCryptography.EncryptData(BindingData)))
+                blnReturnValue = True
             End If
 
         ElseIf strDatabaseType = "SQLSERVER" Then
