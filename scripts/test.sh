@@ -1,16 +1,16 @@
 #!/usr/bin/env bash
 # Installs what is missing, builds every part and the tests, and runs the tests under Mono.
-# The tests get a registry, an event log and a home of their own under .test/.
+# The tests get a registry, an event log, a home and a temporary folder of their own under .test/.
 set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
 cd "$root"
 bash scripts/install.sh
 dotnet build Enterprise.slnx -nologo -v q -clp:ErrorsOnly
 work="$root/.test"
-rm -rf "$work" && mkdir -p "$work/home" "$work/registry" "$work/eventlog"
+rm -rf "$work" && mkdir -p "$work/home" "$work/registry" "$work/eventlog" "$work/tmp"
 runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
 set +e
-HOME="$work/home" MONO_REGISTRY_PATH="$work/registry" MONO_EVENTLOG_TYPE="local:$work/eventlog" \
+HOME="$work/home" TMPDIR="$work/tmp" MONO_REGISTRY_PATH="$work/registry" MONO_EVENTLOG_TYPE="local:$work/eventlog" \
   MONO_IOMAP=all PATH="$root/stubs:$PATH" \
   mono "$runner" tests/bin/Debug/net48/Tests.dll -noshadow -parallel none | tee "$work/results.txt"
 status=${PIPESTATUS[0]}

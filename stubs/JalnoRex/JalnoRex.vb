@@ -40,7 +40,7 @@ Public Module JalnoRexProgram
                 Dim strAddress As String = oContext.Request.Url.GetLeftPart(UriPartial.Path)
                 strReply = "<?xml version=""1.0"" encoding=""utf-8""?>" &
                     "<discovery xmlns=""http://schemas.xmlsoap.org/disco/"">" &
-                    "<soap address=""" & SecurityElementEscape(strAddress) & """ xmlns:q1=""" & strServiceNamespace & """ binding=""q1:WebSVCSoap"" xmlns=""http://schemas.xmlsoap.org/disco/soap/"" />" &
+                    "<soap address=""" & Security.SecurityElement.Escape(strAddress) & """ xmlns:q1=""" & strServiceNamespace & """ binding=""q1:WebSVCSoap"" xmlns=""http://schemas.xmlsoap.org/disco/soap/"" />" &
                     "</discovery>"
             Else
                 Dim oCall As XElement
@@ -51,7 +51,7 @@ Public Module JalnoRexProgram
             End If
         Catch ex As Exception
             intStatus = 500
-            strReply = Envelope("<soap:Fault><faultcode>soap:Server</faultcode><faultstring>" & SecurityElementEscape(ex.Message) & "</faultstring></soap:Fault>")
+            strReply = Envelope("<soap:Fault><faultcode>soap:Server</faultcode><faultstring>" & Security.SecurityElement.Escape(ex.Message) & "</faultstring></soap:Fault>")
         End Try
         Dim bReply() As Byte = Encoding.UTF8.GetBytes(strReply)
         oContext.Response.StatusCode = intStatus
@@ -60,10 +60,6 @@ Public Module JalnoRexProgram
         oContext.Response.OutputStream.Write(bReply, 0, bReply.Length)
         oContext.Response.Close()
     End Sub
-
-    Private Function SecurityElementEscape(ByVal strText As String) As String
-        Return Security.SecurityElement.Escape(strText)
-    End Function
 
     Private Function Envelope(ByVal strBody As String) As String
         Return "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""" & strSoapNamespace & """><soap:Body>" & strBody & "</soap:Body></soap:Envelope>"
