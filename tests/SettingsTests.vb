@@ -85,12 +85,4 @@ Public Class SettingsTests
         Next
     End Sub
 
-    Public Shared Function FreePort() As Integer
-        Dim oSocket As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        oSocket.Start()
-        Dim intPort As Integer = CType(oSocket.LocalEndpoint, Net.IPEndPoint).Port
-        oSocket.Stop()
-        Return intPort
-    End Function
-
 End Class

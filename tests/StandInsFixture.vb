@@ -6,9 +6,9 @@
 Public Class StandInsFixture
     Implements IDisposable
 
-    Public ReadOnly Port As Integer = SettingsTests.FreePort()
-    Public ReadOnly WebServicePort As Integer = SettingsTests.FreePort()
-    Public ReadOnly ComWebServicePort As Integer = SettingsTests.FreePort()
+    Public ReadOnly Port As Integer = FreePort()
+    Public ReadOnly WebServicePort As Integer = FreePort()
+    Public ReadOnly ComWebServicePort As Integer = FreePort()
     Private ReadOnly oProcesses As New List(Of Process)()
 
     Public Sub New()

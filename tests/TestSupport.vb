@@ -33,4 +33,12 @@ Public Module TestSupport
         End Using
     End Function
 
+    Public Function FreePort() As Integer
+        Dim oSocket As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oSocket.Start()
+        Dim intPort As Integer = CType(oSocket.LocalEndpoint, Net.IPEndPoint).Port
+        oSocket.Stop()
+        Return intPort
+    End Function
+
 End Module

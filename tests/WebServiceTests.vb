@@ -22,7 +22,7 @@ Public Class WebServiceTests
         Assert.Null(oWebSVCDataAccess)
         Assert.False(oConnectToLive)
         Assert.False(CloseSQLConnection())
-        Dim strDeadUrl As String = oStandIns.WebServiceUrl(SettingsTests.FreePort())
+        Dim strDeadUrl As String = oStandIns.WebServiceUrl(FreePort())
         Assert.True(CheckSQLConnection("", "", "", "", "", "", strWebServiceURL, "WEBSERVICE"))
         Assert.False(CheckSQLConnection(strDeadUrl, "WEBSERVICE"))
         strWebServiceURL = strDeadUrl
@@ -110,7 +110,7 @@ Public Class WebServiceTests
             Assert.Equal("content " & strName, File.ReadAllText(Path.Combine(strFolder, strName)))
         Next
 
-        Dim oDown As ComClassDataAccessLibrary = NewLibrary(SettingsTests.FreePort())
+        Dim oDown As ComClassDataAccessLibrary = NewLibrary(FreePort())
         Assert.False(oDown.IsOperational())
         oDown.SetData("LIVE", "INSERT INTO " & strTable & "True (Id) VALUES (2)")
         oDown.GetBlob("LIVE", "SELECT Data FROM " & strTable & "True", Path.Combine(strFolder, "down.bin"), "Blob")

@@ -606,6 +606,12 @@ Public Class TdsSession
     End Sub
 
     ''' <summary>
+    ''' The column types sent as themselves; any other goes as text.
+    ''' </summary>
+    Private Shared ReadOnly oWireTypes() As Type = {GetType(Boolean), GetType(Double), GetType(DateTime), GetType(Byte()),
+                                                    GetType(Byte), GetType(Short), GetType(Integer), GetType(Long)}
+
+    ''' <summary>
     ''' Writes COLMETADATA and the rows, each column typed by its first non-null value.
     ''' </summary>
     Private Shared Function WriteResults(ByVal oReader As SqliteDataReader, ByVal oWriter As TdsWriter) As Long
@@ -624,9 +630,7 @@ Public Class TdsSession
             Dim oFirst As Object = lstRows.Select(Function(r) r(intColumn)).FirstOrDefault(Function(v) v IsNot Nothing AndAlso v IsNot DBNull.Value)
             oTypes(i) = If(oFirst IsNot Nothing, oFirst.GetType(), oReader.GetFieldType(i))
             If oTypes(i) Is GetType(Single) OrElse oTypes(i) Is GetType(Decimal) Then oTypes(i) = GetType(Double)
-            If oTypes(i) IsNot GetType(Boolean) AndAlso oTypes(i) IsNot GetType(Double) AndAlso oTypes(i) IsNot GetType(DateTime) AndAlso
-               oTypes(i) IsNot GetType(Byte()) AndAlso oTypes(i) IsNot GetType(Byte) AndAlso oTypes(i) IsNot GetType(Short) AndAlso
-               oTypes(i) IsNot GetType(Integer) AndAlso oTypes(i) IsNot GetType(Long) Then oTypes(i) = GetType(String)
+            If Not oWireTypes.Contains(oTypes(i)) Then oTypes(i) = GetType(String)
         Next
         oWriter.ColumnMetadata(strNames, oTypes)
         For Each oValues As Object() In lstRows
