@@ -2,7 +2,8 @@
 ' GetObject("winmgmts:...") fails there with "Cannot create ActiveX component.". This module
 ' function takes precedence over the runtime's within the assembly, so ModGlobal's call stays
 ' as it is. It answers the one query ModGlobal makes, "SELECT * FROM Win32_ComputerSystem", with
-' one item whose Domain is read from this machine.
+' one item whose Domain is read from this machine: the full name that "hostname -f" prints, or,
+' when the resolver gives none, the host name itself.
 
 Public Module WmiStandIn
 
@@ -30,11 +31,15 @@ Public Class WmiComputerSystem
 
     ''' <summary>
     ''' The DNS domain of this machine (what follows the host name in its full name). A machine in
-    ''' no domain reports its own name, which GetDomainID turns into WORKGROUP.
+    ''' no domain, or whose name doesn't resolve, reports its own name, which GetDomainID turns
+    ''' into WORKGROUP.
     ''' </summary>
     Public ReadOnly Property Domain As String
         Get
-            Dim strHostName As String = Net.Dns.GetHostEntry(Net.Dns.GetHostName()).HostName
+            Dim oHostname As Process = Process.Start(New ProcessStartInfo("hostname", "-f") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+            Dim strHostName As String = oHostname.StandardOutput.ReadToEnd().Trim()
+            oHostname.WaitForExit()
+            If strHostName = "" Then strHostName = Net.Dns.GetHostName()
             If strHostName.Contains(".") Then
                 Return strHostName.Substring(strHostName.IndexOf(".") + 1)
             End If

@@ -127,7 +127,7 @@ Public Class SqlServerTests
         Dim strOut As String = Path.Combine(NewTempFolder(), "out.bin")
         File.WriteAllBytes(strIn, bContent)
         WriteBLOB("UPDATE `cla-staging`." & strTable & " SET Data = ?Data WHERE Id = 1", "?Data", strIn)
-        ReadBLOB("SELECT Data FROM `cla-staging`." & strTable & " WHERE Id = 1", strOut)
+        Assert.True(ReadBLOB("SELECT Data FROM `cla-staging`." & strTable & " WHERE Id = 1", strOut))
         Assert.Equal(bContent, File.ReadAllBytes(strOut))
         CloseSQLConnection()
     End Sub

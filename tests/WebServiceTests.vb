@@ -62,7 +62,7 @@ Public Class WebServiceTests
         Dim bContent As Byte() = Encoding.UTF8.GetBytes("blob " & strTable)
         File.WriteAllBytes(Path.Combine(strFolder, "in.bin"), bContent)
         WriteBLOB("UPDATE `cla-staging`." & strTable & " SET Data = ?Data WHERE Id = 1", "?Data", Path.Combine(strFolder, "in.bin"))
-        ReadBLOB("SELECT Data FROM " & strTable & " WHERE Id = 1", Path.Combine(strFolder, "out.bin"))
+        Assert.True(ReadBLOB("SELECT Data FROM " & strTable & " WHERE Id = 1", Path.Combine(strFolder, "out.bin")))
         Assert.Equal(bContent, File.ReadAllBytes(Path.Combine(strFolder, "out.bin")))
     End Sub
 

@@ -898,6 +898,7 @@ Public Module ModADO
 
             ' In web mode the bytes are written as returned, with no check for empty data.
             System.IO.File.WriteAllBytes(strWriteTo, gifData)
+            ReadBLOB = True
 
         ElseIf strDatabaseType = "SQLSERVER" Then
             Dim gifData() As Byte = Nothing
@@ -941,6 +942,7 @@ Public Module ModADO
 
                     objFileStream.Close()
                     objFileStream = Nothing
+                    ReadBLOB = True
 
                 End While
 
