@@ -51,13 +51,10 @@ static void clear_rows(Statement *stmt)
     stmt->columns = stmt->rows = stmt->current = 0;
 }
 
-static SQLRETURN copy_text(const char *text, SQLPOINTER buffer, SQLLEN length, void *out_length, int small)
+static SQLRETURN copy_text(const char *text, SQLPOINTER buffer, SQLLEN length, SQLSMALLINT *out_length)
 {
     size_t size = strlen(text);
-    if (out_length) {
-        if (small) *(SQLSMALLINT *)out_length = (SQLSMALLINT)size;
-        else *(SQLINTEGER *)out_length = (SQLINTEGER)size;
-    }
+    if (out_length) *out_length = (SQLSMALLINT)size;
     if (buffer && length > 0) {
         snprintf(buffer, (size_t)length, "%s", text);
         if (size >= (size_t)length) return SQL_SUCCESS_WITH_INFO;
@@ -129,7 +126,7 @@ SQLRETURN SQL_API SQLDriverConnect(SQLHDBC handle, SQLHWND window, SQLCHAR *in, 
         set_diag(&dbc->diag, "HY000", "The connection string names no folder (Dbq=).");
         return SQL_ERROR;
     }
-    return copy_text((char *)in, out, out_max, out_length, 1);
+    return copy_text((char *)in, out, out_max, out_length);
 }
 
 SQLRETURN SQL_API SQLDisconnect(SQLHDBC handle)
@@ -140,12 +137,12 @@ SQLRETURN SQL_API SQLDisconnect(SQLHDBC handle)
 SQLRETURN SQL_API SQLGetInfo(SQLHDBC handle, SQLUSMALLINT type, SQLPOINTER value, SQLSMALLINT length, SQLSMALLINT *out_length)
 {
     switch (type) {
-    case SQL_DRIVER_ODBC_VER: return copy_text("03.00", value, length, out_length, 1);
-    case SQL_DBMS_NAME: return copy_text("TEXT", value, length, out_length, 1);
-    case SQL_DBMS_VER: return copy_text("01.00.0000", value, length, out_length, 1);
-    case SQL_DRIVER_NAME: return copy_text("textdriver.so", value, length, out_length, 1);
-    case SQL_DATABASE_NAME: return copy_text(((Connection *)handle)->folder, value, length, out_length, 1);
-    case SQL_IDENTIFIER_QUOTE_CHAR: return copy_text("`", value, length, out_length, 1);
+    case SQL_DRIVER_ODBC_VER: return copy_text("03.00", value, length, out_length);
+    case SQL_DBMS_NAME: return copy_text("TEXT", value, length, out_length);
+    case SQL_DBMS_VER: return copy_text("01.00.0000", value, length, out_length);
+    case SQL_DRIVER_NAME: return copy_text("textdriver.so", value, length, out_length);
+    case SQL_DATABASE_NAME: return copy_text(((Connection *)handle)->folder, value, length, out_length);
+    case SQL_IDENTIFIER_QUOTE_CHAR: return copy_text("`", value, length, out_length);
     }
     set_diag(&((Connection *)handle)->diag, "HYC00", "Optional feature not implemented.");
     return SQL_ERROR;
@@ -230,7 +227,7 @@ SQLRETURN SQL_API SQLDescribeCol(SQLHSTMT handle, SQLUSMALLINT column, SQLCHAR *
     if (size) *size = 255;
     if (digits) *digits = 0;
     if (nullable) *nullable = SQL_NULLABLE;
-    return copy_text(stmt->cells[column - 1], name, name_max, name_length, 1);
+    return copy_text(stmt->cells[column - 1], name, name_max, name_length);
 }
 
 SQLRETURN SQL_API SQLColAttribute(SQLHSTMT handle, SQLUSMALLINT column, SQLUSMALLINT field, SQLPOINTER text,
@@ -239,7 +236,7 @@ SQLRETURN SQL_API SQLColAttribute(SQLHSTMT handle, SQLUSMALLINT column, SQLUSMAL
     Statement *stmt = handle;
     switch (field) {
     case SQL_DESC_NAME: case SQL_DESC_LABEL: case SQL_DESC_BASE_COLUMN_NAME: case SQL_COLUMN_NAME:
-        return copy_text(stmt->cells[column - 1], text, text_max, text_length, 1);
+        return copy_text(stmt->cells[column - 1], text, text_max, text_length);
     case SQL_DESC_TYPE: case SQL_DESC_CONCISE_TYPE:
         if (number) *number = SQL_VARCHAR;
         return SQL_SUCCESS;
@@ -250,12 +247,12 @@ SQLRETURN SQL_API SQLColAttribute(SQLHSTMT handle, SQLUSMALLINT column, SQLUSMAL
         if (number) *number = SQL_NULLABLE;
         return SQL_SUCCESS;
     case SQL_DESC_TYPE_NAME: case SQL_DESC_LOCAL_TYPE_NAME:
-        return copy_text("VARCHAR", text, text_max, text_length, 1);
+        return copy_text("VARCHAR", text, text_max, text_length);
     case SQL_DESC_TABLE_NAME: case SQL_DESC_BASE_TABLE_NAME: case SQL_DESC_SCHEMA_NAME: case SQL_DESC_CATALOG_NAME:
-        return copy_text("", text, text_max, text_length, 1);
+        return copy_text("", text, text_max, text_length);
     }
     if (number) *number = 0;
-    return copy_text("", text, text_max, text_length, 1);
+    return copy_text("", text, text_max, text_length);
 }
 
 SQLRETURN SQL_API SQLFetch(SQLHSTMT handle)
@@ -308,5 +305,5 @@ SQLRETURN SQL_API SQLGetDiagRec(SQLSMALLINT type, SQLHANDLE handle, SQLSMALLINT 
     if (!diag || record != 1 || !diag->state[0]) return SQL_NO_DATA;
     if (state) memcpy(state, diag->state, 6);
     if (native) *native = 0;
-    return copy_text(diag->message, message, message_max, message_length, 1);
+    return copy_text(diag->message, message, message_max, message_length);
 }
