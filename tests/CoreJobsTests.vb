@@ -87,10 +87,9 @@ Public Class CoreJobsTests
     <Fact>
     Public Sub GenerateXMLFromDataset_WritesTheRowsWithoutSchema()
         Dim ds As DataSet = FieldTable()
-        Dim strFile As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".xml")
+        Dim strFile As String = Path.Combine(NewTempFolder(), "report.xml")
         GenerateXMLFromDataset(strFile, ds)
         Dim oDoc As XDocument = XDocument.Load(strFile)
-        File.Delete(strFile)
         Assert.Equal(2, oDoc.Root.Elements("Fields").Count())
         Assert.Equal("Ann", oDoc.Root.Elements("Fields").First().Element("Name").Value.Trim())
         Assert.Empty(oDoc.Root.Descendants().Where(Function(e) e.Name.LocalName = "schema"))
