@@ -75,11 +75,13 @@ Public Class CoreJobsTests
     <Fact>
     Public Sub GenerateCSVFromDataSet_WritesHeaderNamesAndRows()
         Dim ds As DataSet = FieldTable()
+        ds.Tables(0).Rows.Add("Lee, ""Jr""")
         Dim strCSV As String = GenerateCSVFromDataSet("Report", ds)
         Dim strExpected As String = vbNewLine & vbNewLine & "Report" & vbNewLine & vbNewLine &
             "Name,Active,Level,Count,Stamp," & vbNewLine &
             "Ann,True,True,7," & CStr(#2024-02-03#) & "," & vbNewLine &
-            ",False,False,,," & vbNewLine
+            ",False,False,,," & vbNewLine &
+            """Lee, """"Jr"""""",,,,," & vbNewLine
         Assert.Equal(strExpected, strCSV)
         Assert.Equal("", GenerateCSVFromDataSet(Nothing, ds))
     End Sub

@@ -66,6 +66,10 @@ Public Class SqlServerTests
         Assert.Equal("1 rows affected.", ExecSQLCommand("INSERT INTO `cla-staging`." & strTable & " (Id, Name) VALUES (7, 'seven')"))
         Assert.Equal("1 rows affected.", ExecSQLCommand("INSERT INTO `cla-staging`." & strTable & " (Name) VALUES ('next')"))
         Assert.Equal("8", getField(GetDataSet("SELECT Id FROM " & strTable & " WHERE Name = 'next'", "Rows"), "Id"))
+        ' A retried insert that fails still switches IDENTITY_INSERT off, so another table's retry can switch it on.
+        Assert.StartsWith("An Error occurred - ", ExecSQLCommand("INSERT INTO " & strTable & " (Id, Name) VALUES (7, 'again')"))
+        ExecSQLCommand("CREATE TABLE S" & strTable & " (Id INT IDENTITY(1,1), Name NVARCHAR(20))")
+        Assert.Equal("1 rows affected.", ExecSQLCommand("INSERT INTO S" & strTable & " (Id, Name) VALUES (3, 'three')"))
 
         ' The live table has the identity; the staging table of that name, where the check runs, has none.
         ExecSQLCommand("CREATE TABLE `cla-server`.L" & strTable & " (Id INT IDENTITY(1,1), Name NVARCHAR(20)); CREATE TABLE L" & strTable & " (Id INT, Name NVARCHAR(20))")
@@ -113,6 +117,7 @@ Public Class SqlServerTests
     Public Sub CheckSQLConnection_AcceptsTheLoginAndRefusesAWrongOneInBothForms()
         Assert.True(CheckSQLConnection(oServer.Server, "StageDb", "", "sa", "secret", "", "", "SQLSERVER"))
         Assert.False(CheckSQLConnection(oServer.Server, "StageDb", "", "sa", "wrong", "", "", "SQLSERVER"))
+        Assert.True(CheckSQLConnection("127.0.0.1", "StageDb", CStr(oServer.Port), "sa", "secret", "", "", "SQLSERVER"))
         Assert.True(CheckSQLConnection(strStagingConnectionString, "SQLSERVER"))
         Assert.False(CheckSQLConnection(strStagingConnectionString.Replace("User ID=sa", "User ID=guest"), "SQLSERVER"))
     End Sub
@@ -129,6 +134,9 @@ Public Class SqlServerTests
         WriteBLOB("UPDATE `cla-staging`." & strTable & " SET Data = ?Data WHERE Id = 1", "?Data", strIn)
         Assert.True(ReadBLOB("SELECT Data FROM `cla-staging`." & strTable & " WHERE Id = 1", strOut))
         Assert.Equal(bContent, File.ReadAllBytes(strOut))
+        Assert.ThrowsAny(Of SqlClient.SqlException)(Sub() WriteBLOB("UPDATE Missing" & strTable & " SET Data = ?Data", "?Data", strIn))
+        Assert.False(ReadBLOB("SELECT Data FROM Missing" & strTable, strOut))
+        Assert.Contains("Missing" & strTable, LastEventLogMessage())
         CloseSQLConnection()
     End Sub
 

@@ -268,9 +268,9 @@ Public Module ModADO
 
         ElseIf strDatabaseType = "SQLSERVER" Then
             If strAuthenticationType = "NTAUTHENTICATION" Then
-                strTestConnectionString = "Server=" + strServer + ";Database=" + strDatabase + ";Pooling=False;Integrated Security=SSPI;Persist Security Info=False;Trusted_Connection=Yes;"
+                strTestConnectionString = "Server=" + strServer + IIf(strPort <> "", "," + strPort, "") + ";Database=" + strDatabase + ";Pooling=False;Integrated Security=SSPI;Persist Security Info=False;Trusted_Connection=Yes;"
             Else
-                strTestConnectionString = "Server=" + strServer + ";User ID=" + strUsername + ";Password=" + strPassword + ";Database=" + strDatabase + ";Pooling=False;"
+                strTestConnectionString = "Server=" + strServer + IIf(strPort <> "", "," + strPort, "") + ";User ID=" + strUsername + ";Password=" + strPassword + ";Database=" + strDatabase + ";Pooling=False;"
             End If
 
 
@@ -454,17 +454,19 @@ Public Module ModADO
                                 ' IDENTITY_INSERT is a per-session setting, so ON, the insert and
                                 ' OFF must all run on the same oSQLConnection. SQL Server allows
                                 ' it ON for only one table per session, so it is switched OFF
-                                ' again straight after the insert.
+                                ' again straight after the insert, whether that succeeds or not.
                                 strQuery = "SET IDENTITY_INSERT " & strTableName & " ON"
                                 oSQLCommand = New SqlCommand(strQuery, oSQLConnection)
                                 oSQLCommand.ExecuteNonQuery()
 
                                 oSQLCommand = New SqlCommand(ExecString, oSQLConnection)
-                                strReturnValue = CStr(oSQLCommand.ExecuteNonQuery())
-
-                                strQuery = "SET IDENTITY_INSERT " & strTableName & " OFF"
-                                oSQLCommand = New SqlCommand(strQuery, oSQLConnection)
-                                oSQLCommand.ExecuteNonQuery()
+                                Try
+                                    strReturnValue = CStr(oSQLCommand.ExecuteNonQuery())
+                                Finally
+                                    strQuery = "SET IDENTITY_INSERT " & strTableName & " OFF"
+                                    oSQLCommand = New SqlCommand(strQuery, oSQLConnection)
+                                    oSQLCommand.ExecuteNonQuery()
+                                End Try
                             Else
                                 oSQLCommand = New SqlCommand(ExecString, oSQLConnection)
                                 strReturnValue = CStr(oSQLCommand.ExecuteNonQuery())
@@ -695,8 +697,8 @@ Public Module ModADO
         ' The output starts with two blank lines, then the optional header and a blank line. Next
         ' come the column names and one line per row of table 0. Every value, names included, is
         ' followed by a comma. For example, Id and Name with row 7, Ann gives "Id,Name," then
-        ' "7,Ann,". Values are written without quoting or escaping. Any error, including a Nothing
-        ' header, gives "".
+        ' "7,Ann,". A value holding a comma, a quote or a line break is written in double quotes,
+        ' its quotes doubled. Any error, including a Nothing header, gives "".
         Dim strCSV As String = ""
 
         Try
@@ -715,7 +717,9 @@ Public Module ModADO
 
             For Each mydatarow As DataRow In dsDataSet.Tables(0).Rows
                 For Each mycolumn As DataColumn In dsDataSet.Tables(0).Columns
-                    strCSV = strCSV & getField(mydatarow, mycolumn.ColumnName) & ","
+                    Dim strValue As String = getField(mydatarow, mycolumn.ColumnName)
+                    If strValue.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then strValue = """" & strValue.Replace("""", """""") & """"
+                    strCSV = strCSV & strValue & ","
                 Next
                 strCSV = strCSV & vbNewLine
             Next
@@ -777,8 +781,8 @@ Public Module ModADO
     Public Sub WriteBLOB(ByVal strQuery As String, ByVal strField As String, ByVal strFile As String, Optional blnConnectToLive As Boolean = False)
         ' Every "?" in the query and the field name becomes "@". For example, query "UPDATE Docs
         ' SET Data = ?Data WHERE Id = 5" with field "?Data" binds the file to @Data. The query
-        ' must contain no other "?". In SQL mode the function uses its own connection, and errors
-        ' after the file is opened are swallowed.
+        ' must contain no other "?". In SQL mode the function uses its own connection. In both
+        ' modes an error raises to the caller.
         Dim objFileStream As FileStream
 
         If strDatabaseType = "WEBSERVICE" Then
@@ -852,7 +856,7 @@ Public Module ModADO
                 command.ExecuteNonQuery()
 
             Catch ex As Exception
-
+                Throw
             Finally
 
                 ' Make sure to close the filestream and the connection
@@ -933,7 +937,7 @@ Public Module ModADO
 
                 While reader.Read()
 
-                    ' Column 0 must be binary; a NULL fails this cast and ends the loop silently.
+                    ' Column 0 must be binary; a NULL fails this cast, ends the loop and is logged.
                     gifData = CType(reader(0), [Byte]())
 
                     objFileStream = New FileStream(strWriteTo, FileMode.Create)
@@ -947,7 +951,7 @@ Public Module ModADO
                 End While
 
             Catch ex As Exception
-
+                WriteToEventLog(ex.Message & vbCrLf & ex.StackTrace, "CLA-Administration-Shared", EventLogEntryType.Error, "Application")
             Finally
 
                 ' Make sure to close the filestream, reader and the connection

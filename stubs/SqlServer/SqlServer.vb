@@ -3,7 +3,8 @@
 ' It does what this code and its tests send, and no general T-SQL: PRELOGIN without encryption,
 ' LOGIN7 for the one login it is given, SQL batches and sp_executesql calls, result sets, row
 ' counts, errors and PRINT messages. It translates GETDATE(), [Db].dbo.Table, sys.objects,
-' OBJECTPROPERTY(object_id('T'), 'TableHasIdentity'), IDENTITY columns and SET IDENTITY_INSERT.
+' OBJECTPROPERTY(object_id('T'), 'TableHasIdentity'), IDENTITY columns and SET IDENTITY_INSERT
+' (ON for one table at a time per connection).
 '
 ' Usage: mono SqlServer.exe <port> <data folder> <login> <password>
 
@@ -551,6 +552,9 @@ Public Class TdsSession
 
         oMatch = Regex.Match(strSql, "^SET\s+IDENTITY_INSERT\s+(.+?)\s+(ON|OFF)$", RegexOptions.IgnoreCase)
         If oMatch.Success Then
+            If oMatch.Groups(2).Value.ToUpperInvariant() = "ON" AndAlso strIdentityInsertTable <> "" AndAlso strIdentityInsertTable <> TableKey(oMatch.Groups(1).Value) Then
+                Throw New TdsException(8107, "IDENTITY_INSERT is already ON for table '" & strIdentityInsertTable & "'. Cannot perform SET operation for table '" & oMatch.Groups(1).Value & "'.")
+            End If
             strIdentityInsertTable = If(oMatch.Groups(2).Value.ToUpperInvariant() = "ON", TableKey(oMatch.Groups(1).Value), "")
             oWriter.Done(bDone, intMore, 0, 0)
             Return
