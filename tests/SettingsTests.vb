@@ -23,8 +23,9 @@ Public Class SettingsTests
     <Fact>
     Public Sub GetSettings_LineRules_GreaterThanBeatsEqualsLaterKeyWinsExactCaseOnly()
         GetSettings(WriteSettings("DATABASE_TYPE>SQLSERVER", "SERVER_LIVE>a=b", "database_live>Lower",
-                                  "SERVER_STAGING=first", "SERVER_STAGING=second"))
+                                  "SERVER_STAGING=first", "SERVER_STAGING=second", "PWD_LIVE=c2VjcmV0=="))
         Assert.Equal("a=b", strLiveDatabaseServer)
+        Assert.Equal("c2VjcmV0==", strLiveDatabasePassword)
         Assert.Equal("", strLiveDatabaseName)
         Assert.Equal("second", strStagingDatabaseServer)
     End Sub

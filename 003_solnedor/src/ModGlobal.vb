@@ -105,14 +105,14 @@ Public Module ModGlobal
                 ' A line containing both separators is split on ">", so ">" takes precedence over
                 ' "=". Lines with neither, such as blanks or section headers, are skipped.
                 If strLine.Contains(">") Then
-                    Dim strParameters() As String = strLine.Split(">"c)
+                    Dim strParameters() As String = strLine.Split({">"c}, 2)
                     strParameters(0) = strParameters(0).Trim
                     strParameters(1) = strParameters(1).Trim
                     ' Rows are appended, never merged. If a key appears twice both rows are kept,
                     ' and the later one wins in Get_Database_Settings because it is read last.
                     Settings.Tables("Settings").Rows.Add(strParameters)
                 ElseIf strLine.Contains("=") Then
-                    Dim strParameters() As String = strLine.Split("="c)
+                    Dim strParameters() As String = strLine.Split({"="c}, 2)
                     strParameters(0) = strParameters(0).Trim
                     strParameters(1) = strParameters(1).Trim
                     Settings.Tables("Settings").Rows.Add(strParameters)
@@ -364,6 +364,8 @@ Public Module ModGlobal
             Return True
         Catch Ex As Exception
             Return False
+        Finally
+            objEventLog.Dispose()
         End Try
     End Function
 
