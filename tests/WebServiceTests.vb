@@ -69,10 +69,10 @@ Public Class WebServiceTests
     ''' <summary>
     ''' SylaLin's class as a COM client creates it: its Settings.ini under ALLUSERSPROFILE.
     ''' </summary>
-    Private Function NewLibrary(ByVal intPort As Integer) As ComClassDataAccessLibrary
+    Private Function NewLibrary(ByVal intPort As Integer, Optional ByVal strQuery As String = "") As ComClassDataAccessLibrary
         Dim strProgramData As String = Path.Combine(NewTempFolder(), "ProgramData")
         WriteEncryptedFile(Path.Combine(strProgramData, "RalviDor", "Settings.ini"), "YOUR_CRYPTOGRAPHY_SEED", "YOUR_CRYPTOGRAPHY_KEY",
-                           "WEBSERVICE_URL=" & oStandIns.WebServiceUrl(intPort))
+                           "WEBSERVICE_URL=" & oStandIns.WebServiceUrl(intPort) & strQuery)
         Environment.SetEnvironmentVariable("ALLUSERSPROFILE", strProgramData)
         Return New ComClassDataAccessLibrary()
     End Function
@@ -102,20 +102,25 @@ Public Class WebServiceTests
         Dim strFolder As String = NewTempFolder()
         For Each blnEncrypted As Boolean In {True, False}
             Dim strName As String = strTable & blnEncrypted.ToString()
-            oLibrary.SetData("LIVE", "CREATE TABLE " & strName & " (Id INT, Data VARBINARY(MAX))", blnEncrypted)
-            oLibrary.SetData("LIVE", "INSERT INTO " & strName & " (Id) VALUES (1)", blnEncrypted)
+            Assert.True(oLibrary.SetData("LIVE", "CREATE TABLE " & strName & " (Id INT, Data VARBINARY(MAX))", blnEncrypted))
+            Assert.True(oLibrary.SetData("LIVE", "INSERT INTO " & strName & " (Id) VALUES (1)", blnEncrypted))
             File.WriteAllText(Path.Combine(strFolder, "in.txt"), "content " & strName)
-            oLibrary.SetBlob("LIVE", "UPDATE " & strName & " SET Data = ?Data WHERE Id = 1", "?Data", Path.Combine(strFolder, "in.txt"), blnEncrypted)
-            oLibrary.GetBlob("LIVE", "SELECT Data FROM `cla-server`." & strName & " WHERE Id = 1", Path.Combine(strFolder, strName), "Blob", blnEncrypted)
+            Assert.True(oLibrary.SetBlob("LIVE", "UPDATE " & strName & " SET Data = ?Data WHERE Id = 1", "?Data", Path.Combine(strFolder, "in.txt"), blnEncrypted))
+            Assert.True(oLibrary.GetBlob("LIVE", "SELECT Data FROM `cla-server`." & strName & " WHERE Id = 1", Path.Combine(strFolder, strName), "Blob", blnEncrypted))
             Assert.Equal("content " & strName, File.ReadAllText(Path.Combine(strFolder, strName)))
         Next
+        Assert.False(oLibrary.SetData("LIVE", "INSERT INTO Missing" & strTable & " (Id) VALUES (1)"))
+        Assert.False(oLibrary.SetBlob("LIVE", "UPDATE " & strTable & "True SET Data = ?Data", "?Data", Path.Combine(strFolder, "missing.txt")))
+        Assert.False(oLibrary.GetBlob("LIVE", "SELECT Data FROM " & strTable & "True WHERE Id = 2", Path.Combine(strFolder, "none.bin"), "Blob"))
 
         Dim oDown As ComClassDataAccessLibrary = NewLibrary(FreePort())
         Assert.False(oDown.IsOperational())
-        oDown.SetData("LIVE", "INSERT INTO " & strTable & "True (Id) VALUES (2)")
-        oDown.GetBlob("LIVE", "SELECT Data FROM " & strTable & "True", Path.Combine(strFolder, "down.bin"), "Blob")
+        Assert.False(oDown.SetData("LIVE", "INSERT INTO " & strTable & "True (Id) VALUES (2)"))
+        Assert.False(oDown.GetBlob("LIVE", "SELECT Data FROM " & strTable & "True", Path.Combine(strFolder, "down.bin"), "Blob"))
         Assert.False(File.Exists(Path.Combine(strFolder, "down.bin")))
         Assert.Equal(1, oLibrary.GetDataAsDataTable("LIVE", "SELECT Id FROM " & strTable & "True", "Rows").Rows.Count)
+        ' A settings value may hold "=", as this address's query string does.
+        Assert.True(NewLibrary(oStandIns.ComWebServicePort, "?client=tests").IsOperational())
     End Sub
 
 End Class

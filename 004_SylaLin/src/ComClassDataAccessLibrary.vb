@@ -94,7 +94,7 @@ Public Class ComClassDataAccessLibrary
         End Try
     End Function
 
-    Public Sub SetData(strEnvironment As String, strSource As String, Optional blnUseCompressionEncryption As Boolean = True)
+    Public Function SetData(strEnvironment As String, strSource As String, Optional blnUseCompressionEncryption As Boolean = True) As Boolean
         Try
             ConfigureWebServiceSecurityProtocols()
             If IsOperational() = True Then
@@ -106,14 +106,15 @@ Public Class ComClassDataAccessLibrary
                 Else
                     oWebSVC.SetData_Direct(strEnvironment, strSource, False) 'Executes the Stored Procedure
                 End If
+                SetData = True
 
             End If
         Catch ex As Exception
             WriteToEventLog("SetData: " & ex.Message & vbNewLine & ex.StackTrace, My.Application.Info.AssemblyName, EventLogEntryType.Error)
         End Try
-    End Sub
+    End Function
 
-    Public Sub GetBlob(strEnvironment As String, strSource As String, strDestination As String, strBinding As String, Optional blnUseCompressionEncryption As Boolean = True)
+    Public Function GetBlob(strEnvironment As String, strSource As String, strDestination As String, strBinding As String, Optional blnUseCompressionEncryption As Boolean = True) As Boolean
         Dim bReturnByte() As Byte = Nothing
 
         Try
@@ -129,14 +130,15 @@ Public Class ComClassDataAccessLibrary
                     bReturnByte = oWebSVC.GetBlob_Direct(strEnvironment, strSource, strBinding, False) 'Returns the Binary after Executing the Stored Procedure  
                 End If
                 System.IO.File.WriteAllBytes(strDestination, bReturnByte)
+                GetBlob = True
             End If
         Catch ex As Exception
             bReturnByte = Nothing
             WriteToEventLog("GetBlob: " & ex.Message & vbNewLine & ex.StackTrace, My.Application.Info.AssemblyName, EventLogEntryType.Error)
         End Try
-    End Sub
+    End Function
 
-    Public Sub SetBlob(strEnvironment As String, strSource As String, strSourceField As String, strSourcePath As String, Optional blnUseCompressionEncryption As Boolean = True)
+    Public Function SetBlob(strEnvironment As String, strSource As String, strSourceField As String, strSourcePath As String, Optional blnUseCompressionEncryption As Boolean = True) As Boolean
         Try
             ConfigureWebServiceSecurityProtocols()
             If IsOperational() = True Then
@@ -149,11 +151,12 @@ Public Class ComClassDataAccessLibrary
                 Else
                     oWebSVC.SetBlob_Direct(strEnvironment, strSource, strSourceField, bCurrentByte, False) 'Executes the Stored Procedure
                 End If
+                SetBlob = True
             End If
         Catch ex As Exception
             WriteToEventLog("SetBlob: " & ex.Message & vbNewLine & ex.StackTrace, My.Application.Info.AssemblyName, EventLogEntryType.Error)
         End Try
-    End Sub
+    End Function
 
 
     Private Sub ConfigureWebServiceSecurityProtocols()

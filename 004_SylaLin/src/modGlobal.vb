@@ -62,7 +62,7 @@ Module ModGlobal 'Main Module
             For Each strLine As String In ReadEncryptedTextFile(strSettingsFilePath).Split(vbCr)
                 strLine = strLine.Trim
                 If strLine.Contains("=") Then
-                    Dim strCurrentLine As String() = strLine.Split("=")
+                    Dim strCurrentLine As String() = strLine.Split({"="c}, 2)
                     strCurrentLine(0) = strCurrentLine(0).Trim
                     strCurrentLine(1) = strCurrentLine(1).Trim
                     oSettingsDS.Tables("Settings").Rows.Add(strCurrentLine)
@@ -98,6 +98,8 @@ Module ModGlobal 'Main Module
 
         Catch ex As Exception
             WriteToEventLog = False
+        Finally
+            objEventLog.Dispose()
         End Try
     End Function
 
