@@ -378,6 +378,7 @@ Module ModMain
             ' return.
             Dim PowerRequestDetectionProc_Results As String = PowerRequestDetectionProc.StandardOutput.ReadToEnd()
             PowerRequestDetectionProc.WaitForExit()
+            PowerRequestDetectionProc.Dispose()
             ' Only this exact text counts as "no display request". It is the DISPLAY: heading, a
             ' Windows line break, then None. Any other output counts as active, including an error
             ' message or a listing without that text.
@@ -433,6 +434,8 @@ Module ModMain
             ' write is silent.
             Return False
 
+        Finally
+            objEventLog.Dispose()
         End Try
 
     End Function
