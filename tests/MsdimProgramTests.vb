@@ -167,6 +167,11 @@ Public Class MsdimProgramTests
         Assert.Equal("c:#apps#phone.exe", GetValue("HKU", strSid & "\" & strSettingsKey, "CallActive_HKCU_App"))
         Assert.Null(GetValue("HKCU", strSettingsKey, "CallActive"))
         Assert.Equal("0", GetValue("HKLM", strSettingsKey, "DisplayPowerRequestActive"))
+        ' Once the call has stopped, CallActive goes back to 0 under the same SID.
+        AddConsentApp("HKU", "c:#apps#phone.exe", "133500000000000000", "133500000000000001", strSid)
+        Run("CheckForActiveCall", "SID=" & strSid)
+        Assert.Equal("0", GetValue("HKU", strSid & "\" & strSettingsKey, "CallActive"))
+        Assert.Null(GetValue("HKCU", strSettingsKey, "CallActive"))
     End Sub
 
     <Fact>
