@@ -267,10 +267,11 @@ Public Module ModADO
             CheckSQLConnection = CheckSQLConnection(strWebServiceURL, strDatabaseType)
 
         ElseIf strDatabaseType = "SQLSERVER" Then
+            If strPort <> "" Then strServer = strServer + "," + strPort
             If strAuthenticationType = "NTAUTHENTICATION" Then
-                strTestConnectionString = "Server=" + strServer + IIf(strPort <> "", "," + strPort, "") + ";Database=" + strDatabase + ";Pooling=False;Integrated Security=SSPI;Persist Security Info=False;Trusted_Connection=Yes;"
+                strTestConnectionString = "Server=" + strServer + ";Database=" + strDatabase + ";Pooling=False;Integrated Security=SSPI;Persist Security Info=False;Trusted_Connection=Yes;"
             Else
-                strTestConnectionString = "Server=" + strServer + IIf(strPort <> "", "," + strPort, "") + ";User ID=" + strUsername + ";Password=" + strPassword + ";Database=" + strDatabase + ";Pooling=False;"
+                strTestConnectionString = "Server=" + strServer + ";User ID=" + strUsername + ";Password=" + strPassword + ";Database=" + strDatabase + ";Pooling=False;"
             End If
 
 

@@ -552,10 +552,11 @@ Public Class TdsSession
 
         oMatch = Regex.Match(strSql, "^SET\s+IDENTITY_INSERT\s+(.+?)\s+(ON|OFF)$", RegexOptions.IgnoreCase)
         If oMatch.Success Then
-            If oMatch.Groups(2).Value.ToUpperInvariant() = "ON" AndAlso strIdentityInsertTable <> "" AndAlso strIdentityInsertTable <> TableKey(oMatch.Groups(1).Value) Then
+            Dim strTable As String = If(oMatch.Groups(2).Value.ToUpperInvariant() = "ON", TableKey(oMatch.Groups(1).Value), "")
+            If strTable <> "" AndAlso strIdentityInsertTable <> "" AndAlso strIdentityInsertTable <> strTable Then
                 Throw New TdsException(8107, "IDENTITY_INSERT is already ON for table '" & strIdentityInsertTable & "'. Cannot perform SET operation for table '" & oMatch.Groups(1).Value & "'.")
             End If
-            strIdentityInsertTable = If(oMatch.Groups(2).Value.ToUpperInvariant() = "ON", TableKey(oMatch.Groups(1).Value), "")
+            strIdentityInsertTable = strTable
             oWriter.Done(bDone, intMore, 0, 0)
             Return
         End If
