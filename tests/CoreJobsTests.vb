@@ -1,5 +1,5 @@
 ''' <summary>
-''' The jobs that need no host: cryptography, field readers, CSV and XML output, formatting.
+''' What needs no host: cryptography, field readers, CSV and XML output, formatting.
 ''' </summary>
 Public Class CoreJobsTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' L8: GenerateDatasetFromCSV through unixODBC and the text-driver stand-in.
+''' GenerateDatasetFromCSV through unixODBC and the text-driver stand-in.
 ''' </summary>
 Public Class CsvTests
 

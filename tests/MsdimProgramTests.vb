@@ -1,5 +1,5 @@
 ''' <summary>
-''' P1 to P4: msdimcallactivenet40.exe run as its users run it, with a registry, an event log and
+''' msdimcallactivenet40.exe run as its users run it, with a registry, an event log and
 ''' powercfg requests of its own. Mono keeps each registry key as a lower-case folder holding a
 ''' values.xml: HKLM and HKEY_USERS under MONO_REGISTRY_PATH, HKCU under $HOME/.mono/registry.
 ''' </summary>

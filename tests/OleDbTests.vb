@@ -1,5 +1,5 @@
 ''' <summary>
-''' L7: ModADO's OLE DB functions on a database file that the test makes, through the OLE DB
+''' ModADO's OLE DB functions on a database file that the test makes, through the OLE DB
 ''' stand-in.
 ''' </summary>
 Public Class OleDbTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' L1 and L12: GetSettings, identity, the registry wrappers and the event log.
+''' GetSettings, identity, the registry wrappers and the event log.
 ''' </summary>
 Public Class SettingsTests
 

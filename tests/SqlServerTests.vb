@@ -1,6 +1,6 @@
 ''' <summary>
-''' L2 to L5, L10 and L11 in SQLSERVER mode, through the library as a program calls it, against
-''' the SQL Server stand-in.
+''' Connections, statements, queries, BLOBs, font HTML and Update_DB_Names in SQLSERVER mode,
+''' through the library as a program calls it, against the SQL Server stand-in.
 ''' </summary>
 <Collection("Stand-ins")>
 Public Class SqlServerTests

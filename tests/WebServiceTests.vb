@@ -1,6 +1,6 @@
 ''' <summary>
-''' L6 (ModADO in WEBSERVICE mode) and C1 to C5 (SylaLin's COM class) against the JalnoRex
-''' stand-in, which hands the SQL to the SQL Server stand-in.
+''' ModADO in WEBSERVICE mode and SylaLin's COM class against the JalnoRex stand-in, which hands
+''' the SQL to the SQL Server stand-in.
 ''' </summary>
 <Collection("Stand-ins")>
 Public Class WebServiceTests
