@@ -122,9 +122,9 @@ Module ModMain
             RegKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged")
             Dim strSubKeyNames() As String = RegKey.GetSubKeyNames()
             For Each strSubKeyName As String In strSubKeyNames
-                Dim strRegPath As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString()
-                Dim strLastUsedTimeStart As String = modRegistry.GetRegistryKeyDataValue("HKEY_LOCAL_MACHINE", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStart")
-                Dim strLastUsedTimeStop As String = modRegistry.GetRegistryKeyDataValue("HKEY_LOCAL_MACHINE", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStop")
+                Dim strRegPath As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName
+                Dim strLastUsedTimeStart As String = modRegistry.GetRegistryKeyDataValue("HKEY_LOCAL_MACHINE", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStart")
+                Dim strLastUsedTimeStop As String = modRegistry.GetRegistryKeyDataValue("HKEY_LOCAL_MACHINE", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStop")
                 ' An app counts as using the microphone when it has a start time and its stop time
                 ' is still "0". The comparison is on the strings the helper returns, so any other
                 ' text for an unused value does not match.
@@ -185,13 +185,13 @@ Module ModMain
                         'Check for 4 hrs difference to an existing previously stored initial detection, if conditions are met, force reinitiation of the PowerRequest and CallActive detection scenario,  to make up for any updates that would be missed where app continuously reports PowerRequest and is running in the background but is inactive
                         If IsDate(strPrevCallActive_App_Initial_Detection_DT) = True AndAlso strPrevCallActive_App_Initial_Detection_DT <> "" AndAlso DateDiff(DateInterval.Minute, CDate(strPrevCallActive_App_Initial_Detection_DT), Now()) >= 240 Then
                             'force reset of the RT active reg detection on HKLM reg check portion of the detection logic as well as the PowerRequest detection logic
-                            modRegistry.SetRegistryKeyDataValue("HKEY_LOCAL_MACHINE", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStop", strLastUsedTimeStart, "REG_QWORD")
+                            modRegistry.SetRegistryKeyDataValue("HKEY_LOCAL_MACHINE", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStop", strLastUsedTimeStart, "REG_QWORD")
                             ' Values are re-read after LastUsedTimeStop was set to the start
                             ' value. If the write took effect, Start equals Stop, no flag is
                             ' raised, and the app stops matching on later runs. The current run
                             ' still counts it as found.
-                            strLastUsedTimeStart = modRegistry.GetRegistryKeyDataValue("HKEY_LOCAL_MACHINE", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStart")
-                            strLastUsedTimeStop = modRegistry.GetRegistryKeyDataValue("HKEY_LOCAL_MACHINE", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStop")
+                            strLastUsedTimeStart = modRegistry.GetRegistryKeyDataValue("HKEY_LOCAL_MACHINE", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStart")
+                            strLastUsedTimeStop = modRegistry.GetRegistryKeyDataValue("HKEY_LOCAL_MACHINE", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStop")
                             'If identical exit detection is set, if different do not exit, continue with generating new identical initial detection value and processing as usual, since underlying app has changed reinitiate full detection process by continuing
                             If strLastUsedTimeStart <> strLastUsedTimeStop Then
                                 'only exit detection to allow for GUI update but preserved initial detection, in case app is detected as powerrequest and continuously blocking, leading to a GUI refresh without the preserved initial detection being wiped out
@@ -231,15 +231,15 @@ Module ModMain
                     ' This path always carries the HKEY_CURRENT_USER prefix, so the same app found
                     ' here and earlier under HKEY_LOCAL_MACHINE counts as a different path in the
                     ' initial detection check.
-                    Dim strRegPath As String = "HKEY_CURRENT_USER\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString()
+                    Dim strRegPath As String = "HKEY_CURRENT_USER\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName
                     Dim strLastUsedTimeStart As String = ""
                     Dim strLastUsedTimeStop As String = ""
                     If blnUse_Specific_UserSID = True Then
-                        strLastUsedTimeStart = modRegistry.GetRegistryKeyDataValue("HKEY_USERS", strUserSID & "\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStart")
-                        strLastUsedTimeStop = modRegistry.GetRegistryKeyDataValue("HKEY_USERS", strUserSID & "\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStop")
+                        strLastUsedTimeStart = modRegistry.GetRegistryKeyDataValue("HKEY_USERS", strUserSID & "\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStart")
+                        strLastUsedTimeStop = modRegistry.GetRegistryKeyDataValue("HKEY_USERS", strUserSID & "\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStop")
                     Else
-                        strLastUsedTimeStart = modRegistry.GetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStart")
-                        strLastUsedTimeStop = modRegistry.GetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStop")
+                        strLastUsedTimeStart = modRegistry.GetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStart")
+                        strLastUsedTimeStop = modRegistry.GetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStop")
                     End If
                     ' The same rule applies as for the machine-wide store: started, and the stop
                     ' value still "0".
@@ -297,19 +297,19 @@ Module ModMain
                                     ' The start value is written as the stop value under the
                                     ' user's own consent store, so the app stops matching once the
                                     ' write sticks.
-                                    modRegistry.SetRegistryKeyDataValue("HKEY_USERS", strUserSID & "\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStop", strLastUsedTimeStart, "REG_QWORD")
+                                    modRegistry.SetRegistryKeyDataValue("HKEY_USERS", strUserSID & "\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStop", strLastUsedTimeStart, "REG_QWORD")
                                 Else
-                                    modRegistry.SetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStop", strLastUsedTimeStart, "REG_QWORD")
+                                    modRegistry.SetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStop", strLastUsedTimeStart, "REG_QWORD")
                                 End If
                                 'force reset of the RT active reg detection on HKCU reg check portion of the detection logic as well as the PowerRequest detection logic
                                 If blnUse_Specific_UserSID = True Then
                                     ' The values are re-read to see whether the write above took
                                     ' effect. If Start and Stop are now equal, no flag is set.
-                                    strLastUsedTimeStart = modRegistry.GetRegistryKeyDataValue("HKEY_USERS", strUserSID & "\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStart")
-                                    strLastUsedTimeStop = modRegistry.GetRegistryKeyDataValue("HKEY_USERS", strUserSID & "\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStop")
+                                    strLastUsedTimeStart = modRegistry.GetRegistryKeyDataValue("HKEY_USERS", strUserSID & "\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStart")
+                                    strLastUsedTimeStop = modRegistry.GetRegistryKeyDataValue("HKEY_USERS", strUserSID & "\SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStop")
                                 Else
-                                    strLastUsedTimeStart = modRegistry.GetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStart")
-                                    strLastUsedTimeStop = modRegistry.GetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName.ToString(), "LastUsedTimeStop")
+                                    strLastUsedTimeStart = modRegistry.GetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStart")
+                                    strLastUsedTimeStop = modRegistry.GetRegistryKeyDataValue("HKEY_CURRENT_USER", "SOFTWARE\Microsoft\Windows\CurrentVersion\CapabilityAccessManager\ConsentStore\microphone\NonPackaged\" & strSubKeyName, "LastUsedTimeStop")
                                 End If
 
                                 'If identical exit detection is set, if different do not exit, continue with generating new identical initial detection value and processing as usual, since underlying app has changed reinitiate full detection process by continuing
