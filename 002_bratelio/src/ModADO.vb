@@ -883,6 +883,8 @@ Public Module ModADO
     ' This function reads a Blob field and writes it to a file.
     ' ---------------------------------------------------------------------------------------------------------------------
     Public Function ReadBLOB(ByVal strQuery As String, ByVal strWriteTo As String, Optional blnConnectToLive As Boolean = False) As Boolean
+        ReadBLOB = False
+
         If strDatabaseType = "WEBSERVICE" Then
             Dim blnCreateConnection As Boolean = False
 

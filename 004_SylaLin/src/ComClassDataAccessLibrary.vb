@@ -95,6 +95,8 @@ Public Class ComClassDataAccessLibrary
     End Function
 
     Public Function SetData(strEnvironment As String, strSource As String, Optional blnUseCompressionEncryption As Boolean = True) As Boolean
+        SetData = False
+
         Try
             ConfigureWebServiceSecurityProtocols()
             If IsOperational() = True Then
@@ -116,6 +118,7 @@ Public Class ComClassDataAccessLibrary
 
     Public Function GetBlob(strEnvironment As String, strSource As String, strDestination As String, strBinding As String, Optional blnUseCompressionEncryption As Boolean = True) As Boolean
         Dim bReturnByte() As Byte = Nothing
+        GetBlob = False
 
         Try
             ConfigureWebServiceSecurityProtocols()
@@ -139,6 +142,8 @@ Public Class ComClassDataAccessLibrary
     End Function
 
     Public Function SetBlob(strEnvironment As String, strSource As String, strSourceField As String, strSourcePath As String, Optional blnUseCompressionEncryption As Boolean = True) As Boolean
+        SetBlob = False
+
         Try
             ConfigureWebServiceSecurityProtocols()
             If IsOperational() = True Then
