@@ -838,10 +838,10 @@ Public Module ModADO
                 command.CommandTimeout = 0
 
                 ' Create a byte array for the filestream length
-                Dim gifData(0 To objFileStream.Length - 1) As Byte
+                Dim blobData(0 To objFileStream.Length - 1) As Byte
 
                 ' Read the file into a byte array
-                objFileStream.Read(gifData, 0, gifData.Length)
+                objFileStream.Read(blobData, 0, blobData.Length)
 
                 ' Close out the filestream
                 objFileStream.Close()
@@ -849,8 +849,8 @@ Public Module ModADO
 
                 ' Set the command parameter's value 
                 ' to the contents of the file
-                Dim blob As New SqlParameter(strField, SqlDbType.Image, gifData.Length)
-                blob.Value = gifData
+                Dim blob As New SqlParameter(strField, SqlDbType.Image, blobData.Length)
+                blob.Value = blobData
 
                 command.Parameters.Add(blob)
                 ' Execute the statement
@@ -893,9 +893,9 @@ Public Module ModADO
                 blnCreateConnection = True
             End If
 
-            Dim gifData() As Byte
+            Dim blobData() As Byte
 
-            gifData = oWebSVCDataAccess.GetBlob(oCryptography.EncryptData(IIf(oConnectToLive Or blnConnectToLive, "LIVE", "STAGING")), _
+            blobData = oWebSVCDataAccess.GetBlob(oCryptography.EncryptData(IIf(oConnectToLive Or blnConnectToLive, "LIVE", "STAGING")), _
                                                 oCryptography.EncryptData(strQuery), _
                                                 oCryptography.EncryptData("Blob"))
 
@@ -904,11 +904,11 @@ Public Module ModADO
             End If
 
             ' In web mode the bytes are written as returned, with no check for empty data.
-            System.IO.File.WriteAllBytes(strWriteTo, gifData)
+            System.IO.File.WriteAllBytes(strWriteTo, blobData)
             ReadBLOB = True
 
         ElseIf strDatabaseType = "SQLSERVER" Then
-            Dim gifData() As Byte = Nothing
+            Dim blobData() As Byte = Nothing
             Dim objFileStream As FileStream = Nothing
             Dim conn As SqlConnection = Nothing
             Dim command As SqlCommand = Nothing
@@ -941,11 +941,11 @@ Public Module ModADO
                 While reader.Read()
 
                     ' Column 0 must be binary; a NULL fails this cast, ends the loop and is logged.
-                    gifData = CType(reader(0), [Byte]())
+                    blobData = CType(reader(0), [Byte]())
 
                     objFileStream = New FileStream(strWriteTo, FileMode.Create)
 
-                    objFileStream.Write(gifData, 0, gifData.Length)
+                    objFileStream.Write(blobData, 0, blobData.Length)
 
                     objFileStream.Close()
                     objFileStream = Nothing

@@ -98,7 +98,7 @@ Public Module ModGlobal
             ' The file is split on carriage returns only. Trim below strips the line feed left at
             ' the start of each piece, so CRLF and CR-only files both parse. An unreadable file
             ' yields an empty string and so no rows.
-            strLines = ReadEncryptedTextFile(strSettingsFilePath).Split(Chr(13))
+            strLines = ReadEncryptedTextFile(strSettingsFilePath).Split(vbCr)
             Dim strLine As String
             For Each strLine In strLines
                 strLine = strLine.Trim
@@ -160,7 +160,7 @@ Public Module ModGlobal
     End Function
 
     Public Function GetDomainID() As String
-        Dim strDomainID As Object = ""
+        Dim strMachineID As Object = ""
         Dim strDomainName As Object = ""
         Dim objCol As Object = GetObject("winmgmts:{impersonationLevel=impersonate}!\\.\root\cimv2").ExecQuery("SELECT * FROM Win32_ComputerSystem")
         If objCol.Count > 0 Then
@@ -172,10 +172,10 @@ Public Module ModGlobal
         ' Only the lowercase ".local" suffix is removed, since Replace compares case-sensitively
         ' by default. "CORP.local" becomes "CORP", but "CORP.LOCAL" is left whole.
         strDomainName = Replace(CStr(strDomainName), ".local", "")
-        strDomainID = GetMachineID()
+        strMachineID = GetMachineID()
         ' When the reported domain equals the machine name, the machine is reported as
         ' "WORKGROUP". This function has no handler, so WMI errors reach the caller.
-        If UCase(strDomainName) = UCase(strDomainID) Then
+        If UCase(strDomainName) = UCase(strMachineID) Then
             strDomainName = "WORKGROUP"
         End If
         Return CStr(strDomainName)
@@ -191,12 +191,12 @@ Public Module ModGlobal
     End Function
 
     Public Function GetUserID() As String
-        Dim objNTUser As String = ""
+        Dim strNTUser As String = ""
         Try
-            objNTUser = Environment.UserName
+            strNTUser = Environment.UserName
         Catch ex As Exception
         End Try
-        Return objNTUser
+        Return strNTUser
     End Function
 
     ''' <summary>

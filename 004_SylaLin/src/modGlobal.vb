@@ -5,8 +5,8 @@ Module ModGlobal 'Main Module
 #Region "Global Declarations"
 
     Private strCryptographyKey As String = "YOUR_CRYPTOGRAPHY_KEY"
-    Private lngCryptographySeed As String = "YOUR_CRYPTOGRAPHY_SEED"
-    Public oCryptography As New Simple3Des(strCryptographyKey, lngCryptographySeed)
+    Private strCryptographySeed As String = "YOUR_CRYPTOGRAPHY_SEED"
+    Public oCryptography As New Simple3Des(strCryptographyKey, strCryptographySeed)
     Public strWebServiceURL As String = "" 'This will be stored in the Settings.ini along with other key-value pairs
 
 #End Region
@@ -107,7 +107,7 @@ Module ModGlobal 'Main Module
         Dim strReturn As String = ""
 
         Try
-            strReturn = EncryptDecryptString(File.ReadAllText(strFilePath), lngCryptographySeed, strCryptographyKey)
+            strReturn = EncryptDecryptString(File.ReadAllText(strFilePath), strCryptographySeed, strCryptographyKey)
         Catch ex As Exception
             WriteToEventLog("ReadEncryptedTextFile: " & ex.Message & vbNewLine & ex.StackTrace, My.Application.Info.AssemblyName, EventLogEntryType.Error)
         End Try
@@ -119,7 +119,7 @@ Module ModGlobal 'Main Module
         Dim strReturn As String = ""
 
         Try
-            strReturn = EncryptDecryptString(strString, lngCryptographySeed, strCryptographyKey)
+            strReturn = EncryptDecryptString(strString, strCryptographySeed, strCryptographyKey)
         Catch ex As Exception
             WriteToEventLog("EncryptDecryptValue: " & ex.Message & vbNewLine & ex.StackTrace, My.Application.Info.AssemblyName, EventLogEntryType.Error)
         End Try
@@ -128,16 +128,16 @@ Module ModGlobal 'Main Module
     End Function
 
     Public Function GetRandomNumber(ByVal vnMinimumNumber As Integer, ByVal vnMaximumNumber As Integer)
-        Dim strReturnRandomNumber = 0
+        Dim vnRandomNumber = 0
 
         Try
             Randomize()
-            strReturnRandomNumber = CInt(Int((vnMaximumNumber - vnMinimumNumber + 1) * Rnd() + vnMinimumNumber))
+            vnRandomNumber = CInt(Int((vnMaximumNumber - vnMinimumNumber + 1) * Rnd() + vnMinimumNumber))
         Catch ex As Exception
             WriteToEventLog("GetRandomNumber: " & ex.Message & vbNewLine & ex.StackTrace, My.Application.Info.AssemblyName, EventLogEntryType.Error)
         End Try
 
-        Return strReturnRandomNumber
+        Return vnRandomNumber
     End Function
 #End Region
 
